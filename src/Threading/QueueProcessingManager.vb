@@ -163,16 +163,18 @@ Public MustInherit Class QueueProcessingManager
         ' Disable the polling mechanism while we do our processing...
         PollImpulse.Enabled = False
 
-        ' No need to ensure consistency around this loop: CommenceNextOperation contains
-        ' the relevant locking and synchronisation requirements.
-        While (Enabled) AndAlso (ActiveWorkerCount < ConcurrencyLimit)
-            ' False only when GetNextOperation returns Nothing. A duplicate Id still counts as
-            ' progress, so the loop keeps asking.
-            If Not CommenceNextOperation() Then
-                ' no further operations to commence: terminate the loop
-                Exit While
-            End If
-        End While
+        ' The poll timer and completion callbacks may run this at once: QueueLock keeps the count
+        ' check and the start of the next operation together, so ConcurrencyLimit holds.
+        SyncLock QueueLock
+            While (Enabled) AndAlso (ActiveWorkerCount < ConcurrencyLimit)
+                ' False only when GetNextOperation returns Nothing. A duplicate Id still counts as
+                ' progress, so the loop keeps asking.
+                If Not CommenceNextOperation() Then
+                    ' no further operations to commence: terminate the loop
+                    Exit While
+                End If
+            End While
+        End SyncLock
 
 
         ' Re-enable the polling mechanism once we done (until the next polling event).
