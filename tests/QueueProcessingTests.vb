@@ -151,6 +151,19 @@ Public Class QueueProcessingTests
         Manager.Queue.Enqueue(Replacement)
         Assert.True(Replacement.Ended.WaitOne(Bound))
         Assert.True(Old.SawCancellation)
+
+        ' An old worker that ignores the cancel completes normally after its replacement is tracked.
+        Dim Stubborn As New TestWorker("kept"), Successor As New TestWorker("kept")
+        Dim StubbornCompleted As New ManualResetEvent(False)
+        Manager.Queue.Enqueue(Stubborn)
+        Assert.True(Stubborn.Started.WaitOne(Bound))
+        AddHandler Stubborn.RunWorkerCompleted, Sub() StubbornCompleted.Set()
+        Manager.Queue.Enqueue(Successor)
+        Assert.True(SpinWait.SpinUntil(Function() Manager.Queue.IsEmpty, Bound))
+        Stubborn.Gate.Set()
+        Assert.True(Successor.Started.WaitOne(Bound) AndAlso StubbornCompleted.WaitOne(Bound))
+        Assert.True(Manager.IsProcessing("kept"))
+        Successor.Gate.Set()
         Manager.StopProcessing()
     End Sub
 

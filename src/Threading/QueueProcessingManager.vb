@@ -258,8 +258,10 @@ Public MustInherit Class QueueProcessingManager
             ' it'll have been aborted externally.
             SyncLock WorkersLock
                 ' Removing the entry first frees a slot below ConcurrencyLimit before looking for
-                ' more work.
-                Workers.Remove(AsWorker.Id)
+                ' more work. A replacement under the same Id may already hold it: that one stays.
+                If Workers.ContainsKey(AsWorker.Id) AndAlso Workers(AsWorker.Id) Is AsWorker Then
+                    Workers.Remove(AsWorker.Id)
+                End If
             End SyncLock
 
             ' try to commence the next operation (if any).
