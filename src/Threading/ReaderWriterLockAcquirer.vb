@@ -13,14 +13,13 @@ Public Class ReaderWriterLockAcquirer
     Private _IsLocked As Boolean
 
     ''' <summary>
-    ''' Creates a new Instance of the ReadWriteLockAcquirer Class.
+    ''' Creates a new Instance of the ReaderWriterLockAcquirer Class.
     ''' </summary>
     ''' <param name="Lock">A reference to the lock.</param>
     ''' <param name="Mode">The mode of access with which to acquire the lock.</param>
     ''' <param name="Timeout"></param>
     ''' <remarks></remarks>
-    Sub New(Lock As System.Threading.ReaderWriterLock, Mode As AcquisitionMode, Optional Timeout As Integer = -1)
-        ' -1 equals Timeout.Infinite and waits without limit.
+    Sub New(Lock As System.Threading.ReaderWriterLock, Mode As AcquisitionMode, Optional Timeout As Integer = System.Threading.Timeout.Infinite)
         MyBase.New(Lock, Mode, Timeout)
     End Sub
 
